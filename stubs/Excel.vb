@@ -2,7 +2,6 @@
 ' It holds only what clsConn uses. SaveAs writes the book through Microsoft.Data.Sqlite as a SQLite
 ' file with one table a sheet, named "<sheet name>$", whose columns are named by the sheet's row 1, as
 ' Jet reads a sheet with a header row; the OLE DB stand-in opens that file.
-Imports Microsoft.Data.Sqlite
 
 Namespace Global.Microsoft.Office.Interop.Excel
 

@@ -2,8 +2,6 @@
 ' on Windows. It holds only what clsConn and its callers use and hands the work on to
 ' Microsoft.Data.Sqlite: the Data Source of the connection string is opened as a SQLite database file,
 ' whatever the Provider and Extended Properties say; the Jet database password is not used.
-Imports System.Data.Common
-Imports Microsoft.Data.Sqlite
 
 Namespace Global.System.Data.OleDb
 
