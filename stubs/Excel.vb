@@ -47,7 +47,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
                     Dim LastRow = Sheet.Values.Keys.Select(Function(Cell) Cell.Item1).DefaultIfEmpty(1).Max()
                     Dim LastColumn = Sheet.Values.Keys.Select(Function(Cell) Cell.Item2).DefaultIfEmpty(0).Max()
                     If LastColumn = 0 Then Continue For
-                    Dim Columns = Enumerable.Range(1, LastColumn).Select(Function(Col) Quote(If(Sheet.Cells(1, Col), "F" & Col)))
+                    Dim Columns = Enumerable.Range(1, LastColumn).Select(Function(Col) Quote(Sheet.Cells(1, Col)))
                     Dim Slots = Enumerable.Range(1, LastColumn).Select(Function(Col) "@c" & Col)
                     Dim Command = Conn.CreateCommand()
                     Command.CommandText = "CREATE TABLE " & Quote(Sheet.Name & "$") & " (" & String.Join(", ", Columns) & ")"

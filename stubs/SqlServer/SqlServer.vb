@@ -175,8 +175,12 @@ Public Class SqlServerStandIn
         W.Write(CUShort(Count))
         For I = 0 To Count - 1
             Dim First = Rows.Select(Function(Row) Row(I)).FirstOrDefault(Function(V) V IsNot DBNull.Value)
-            Kinds(I) = If(Declared(I).Contains("INT"), "i"c, If(Regex.IsMatch(Declared(I), "CHAR|CLOB|TEXT"), "s"c,
-                       If(Regex.IsMatch(Declared(I), "REAL|FLOA|DOUB") OrElse TypeOf First Is Double, "f"c, If(TypeOf First Is Long, "i"c, "s"c))))
+            Select Case True ' by the declared type's affinity, else by the first value
+                Case Declared(I).Contains("INT") : Kinds(I) = "i"c
+                Case Regex.IsMatch(Declared(I), "CHAR|CLOB|TEXT") : Kinds(I) = "s"c
+                Case Regex.IsMatch(Declared(I), "REAL|FLOA|DOUB") OrElse TypeOf First Is Double : Kinds(I) = "f"c
+                Case Else : Kinds(I) = If(TypeOf First Is Long, "i"c, "s"c)
+            End Select
             W.Write(0) ' user type
             W.Write(CUShort(&H9)) ' nullable, updatable
             W.Write(If(Kinds(I) = "i"c, New Byte() {&H26, 8}, If(Kinds(I) = "f"c, New Byte() {&H6D, 8}, New Byte() {&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34})))
@@ -184,7 +188,12 @@ Public Class SqlServerStandIn
         Next
         If Browse Then
             Dim Tables = Schema.Cast(Of DataRow).Select(Function(S) S("BaseTableName").ToString()).Where(Function(T) T <> "").Distinct().ToList()
-            Token(W, &HA4, Sub(B) Tables.ForEach(Sub(T) VarChar(B, T, 2, True))) ' TABNAME, one part a name
+            Token(W, &HA4, Sub(B) ' TABNAME, one part a name
+                               For Each Table In Tables
+                                   B.Write(CByte(1))
+                                   VarChar(B, Table, 2)
+                               Next
+                           End Sub)
             Token(W, &HA5, Sub(B) ' COLINFO: table number; expression 4, key 8, other base name &H20
                                For I = 0 To Count - 1
                                    Dim Table = Tables.IndexOf(Schema(I)("BaseTableName").ToString()) + 1, Base = Schema(I)("BaseColumnName").ToString()
@@ -200,7 +209,9 @@ Public Class SqlServerStandIn
                 If Row(I) Is DBNull.Value Then
                     W.Write(If(Kinds(I) = "s"c, New Byte() {&HFF, &HFF}, New Byte() {0}))
                 ElseIf Kinds(I) = "s"c Then
-                    VarChar(W, Convert.ToString(Row(I), CultureInfo.InvariantCulture), 2, False, True)
+                    Dim Text = Encoding.Unicode.GetBytes(Convert.ToString(Row(I), CultureInfo.InvariantCulture))
+                    W.Write(CUShort(Text.Length))
+                    W.Write(Text)
                 Else
                     W.Write(CByte(8))
                     If Kinds(I) = "i"c Then W.Write(Convert.ToInt64(Row(I))) Else W.Write(Convert.ToDouble(Row(I)))
@@ -220,11 +231,9 @@ Public Class SqlServerStandIn
         Loop Until Offset = Data.Length
     End Sub
 
-    ''' <summary>Writes a string with its length in chars (or bytes) in LengthBytes bytes, after a one-part count.</summary>
-    Private Shared Sub VarChar(W As BinaryWriter, Text As String, LengthBytes As Integer, Optional OnePart As Boolean = False, Optional InBytes As Boolean = False)
-        If OnePart Then W.Write(CByte(1))
-        Dim Length = If(InBytes, 2, 1) * Text.Length
-        If LengthBytes = 1 Then W.Write(CByte(Length)) Else W.Write(CUShort(Length))
+    ''' <summary>Writes a string after its length in chars, in LengthBytes bytes.</summary>
+    Private Shared Sub VarChar(W As BinaryWriter, Text As String, LengthBytes As Integer)
+        If LengthBytes = 1 Then W.Write(CByte(Text.Length)) Else W.Write(CUShort(Text.Length))
         W.Write(Encoding.Unicode.GetBytes(Text))
     End Sub
 
