@@ -208,6 +208,7 @@ Public Class clsConn
                 Return True
             End With
         Catch ex As Exception
+            If Not SqlComm.Connection Is Nothing Then SqlComm.Connection.Close()
             ErrMsg = ex.Message
             Return False
         End Try
@@ -297,13 +298,13 @@ Public Class clsConn
     Public Function ExecSQLGetVal(ByVal SQLString As String, ByRef Values() As String) As Boolean
 
         ErrMsg = ""
-        ' The lowered, trimmed text is also the statement sent to the server.
-        SQLString = SQLString.ToLower.Trim
+        ' The trimmed text is the statement sent to the server; "from" is found in any case.
+        SQLString = SQLString.Trim
         Dim Startfrom As Integer = 7
         ' The column list is cut by position: for "select a, b from t", "from" sits at index 12,
         ' so Lenfrom is 6 and Mid from position 7 gives " a, b ", trimmed to "a, b". The text must
-        ' start with "select " and its first "from" must end the column list.
-        Dim Lenfrom As Integer = SQLString.IndexOf("from") - 6
+        ' start with "select "; its first "from" ends the column list, or without one the text does.
+        Dim Lenfrom As Integer = If(SQLString.ToLower.Contains("from"), SQLString.ToLower.IndexOf("from"), SQLString.Length) - 6
         Dim PartFeild As String = Mid(SQLString, Startfrom, Lenfrom).Trim
         If PartFeild = "*" Then
             ErrMsg = "不能使用[ * ]作为字段查询"
@@ -344,9 +345,9 @@ Public Class clsConn
     Public Function ExecSQLOleGetVal(ByVal SQLString As String, ByVal CN As OleDb.OleDbConnection, ByRef Values() As String) As Boolean
 
         ErrMsg = ""
-        SQLString = SQLString.ToLower.Trim
+        SQLString = SQLString.Trim
         Dim Startfrom As Integer = 7
-        Dim Lenfrom As Integer = SQLString.IndexOf("from") - 6
+        Dim Lenfrom As Integer = If(SQLString.ToLower.Contains("from"), SQLString.ToLower.IndexOf("from"), SQLString.Length) - 6
         Dim PartFeild As String = Mid(SQLString, Startfrom, Lenfrom).Trim
         If PartFeild = "*" Then
             ErrMsg = "不能使用[ * ]作为字段查询"
@@ -390,7 +391,7 @@ Public Class clsConn
 
         Dim FS As FileStream
         Try
-            FS = New FileStream(SQLFile, FileMode.Open)
+            FS = New FileStream(SQLFile, FileMode.Open, FileAccess.Read)
         Catch ex As Exception
             ErrMsg = "执行SQL脚本失败。" & ex.Message
             Return False
@@ -403,10 +404,10 @@ Public Class clsConn
             Do While Not TmpLine Is Nothing
                 '得到一行,并用空格补齐。空格只用于解决偶在行中末尾的go
                 TmpString = TmpLine & "  "
-                ' A line whose first two characters are GO, in any case, ends the batch and is not
-                ' itself sent. A line such as GOTO also counts as a separator. Leading blanks
-                ' before GO make it an ordinary line.
-                If TmpString.Substring(0, 2).ToUpper <> "GO" Then
+                ' A line whose first two characters are GO, in any case, followed by a blank or the
+                ' line's end, ends the batch and is not itself sent. A line such as GOTO does not.
+                ' Leading blanks before GO make it an ordinary line.
+                If Left(TmpString, 3).TrimEnd.ToUpper <> "GO" Then
                     SQLCommand = SQLCommand + TmpString + vbCr + vbLf
                 Else
                     If Trim(SQLCommand) <> "" Then
@@ -414,7 +415,7 @@ Public Class clsConn
                         ' options do not carry from one batch to the next. The first failing batch
                         ' stops the script, with ErrMsg taken from ExecSQL, and earlier batches
                         ' have already run.
-                        If ExecSQL(SQLCommand) = False Then Return False
+                        If ExecSQL(SQLCommand) = False Then SR.Close() : FS.Close() : Return False
                         SQLCommand = ""
                     End If
                 End If
@@ -422,7 +423,7 @@ Public Class clsConn
             Loop
             ' This runs the text after the last GO, or the whole file when it has no GO line.
             If SQLCommand <> "" Then
-                If ExecSQL(SQLCommand) = False Then Return False
+                If ExecSQL(SQLCommand) = False Then SR.Close() : FS.Close() : Return False
                 SQLCommand = ""
             End If          '确保最后一段可以执行
             SR.Close()
@@ -450,7 +451,7 @@ Public Class clsConn
 
         Dim FS As FileStream
         Try
-            FS = New FileStream(SQLFile, FileMode.Open)
+            FS = New FileStream(SQLFile, FileMode.Open, FileAccess.Read)
         Catch ex As Exception
             ErrMsg = "执行SQL脚本失败。" & ex.Message
             Return False
@@ -463,7 +464,7 @@ Public Class clsConn
             Do While Not TmpLine Is Nothing
                 '得到一行,并用空格补齐。空格只用于解决偶在行中末尾的go
                 TmpString = TmpLine & "  "
-                If TmpString.Substring(0, 2).ToUpper <> "GO" Then
+                If Left(TmpString, 3).TrimEnd.ToUpper <> "GO" Then
                     SQLCommand = SQLCommand + TmpString + vbCr + vbLf
                 Else
                     If Trim(SQLCommand) <> "" Then
@@ -505,7 +506,7 @@ Public Class clsConn
 
         Dim FS As FileStream
         Try
-            FS = New FileStream(SQLFile, FileMode.Open)
+            FS = New FileStream(SQLFile, FileMode.Open, FileAccess.Read)
         Catch ex As Exception
             ErrMsg = "执行SQL脚本失败。" & ex.Message
             Return False
@@ -527,18 +528,18 @@ Public Class clsConn
                 For iCount = 0 To ValSouces.GetUpperBound(0)
                     TmpString = TmpString.Replace(ValSouces(iCount), ValReplaces(iCount))
                 Next
-                If TmpString.Substring(0, 2).ToUpper <> "GO" Then
+                If Left(TmpString, 3).TrimEnd.ToUpper <> "GO" Then
                     SQLCommand = SQLCommand + TmpString + vbCr + vbLf
                 Else
                     If Trim(SQLCommand) <> "" Then
-                        If ExecSQL(SQLCommand) = False Then Return False
+                        If ExecSQL(SQLCommand) = False Then SR.Close() : FS.Close() : Return False
                         SQLCommand = ""
                     End If
                 End If
                 TmpLine = SR.ReadLine
             Loop
             If SQLCommand <> "" Then
-                If ExecSQL(SQLCommand) = False Then Return False
+                If ExecSQL(SQLCommand) = False Then SR.Close() : FS.Close() : Return False
                 SQLCommand = ""
             End If          '确保最后一段可以执行
             SR.Close()
@@ -740,11 +741,12 @@ Public Class clsConn
         Try
             ' Updates go Modified, then Deleted, then Added, so a new row can reuse a key deleted
             ' in the same save. There is no transaction: if a later group fails, earlier groups
-            ' are already written. Each Update works on a copy from GetChanges, so rows in DS keep
-            ' their changed state after a successful save.
+            ' are already written. Each Update works on a copy from GetChanges, so the saved table
+            ' accepts its changes only after all three groups succeed.
             If Not DS.GetChanges(DataRowState.Modified) Is Nothing Then DA.Update(DS.GetChanges(DataRowState.Modified), TableName)
             If Not DS.GetChanges(DataRowState.Deleted) Is Nothing Then DA.Update(DS.GetChanges(DataRowState.Deleted), TableName)
             If Not DS.GetChanges(DataRowState.Added) Is Nothing Then DA.Update(DS.GetChanges(DataRowState.Added), TableName)
+            DS.Tables(TableName).AcceptChanges()
             Return True
         Catch ex As Exception
             ErrMsg = ex.Message

@@ -49,6 +49,8 @@ Public Class OleDbJobs
         Dim Values() As String = Nothing
         Assert.True(Conn.ExecSQLOleGetVal("SELECT name, price FROM item WHERE id = 2", CN, Values))
         Assert.Equal({"ink", "3"}, Values)
+        Assert.True(Conn.ExecSQLOleGetVal("select 1, 2", CN, Values))
+        Assert.Equal({"1", "2"}, Values)
         Assert.False(Conn.ExecSQLOleGetVal("select * from item", CN, Values))
         Assert.Equal("不能使用[ * ]作为字段查询", Conn.ErrMsg)
     End Sub

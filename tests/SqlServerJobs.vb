@@ -28,6 +28,9 @@ Public Class SqlServerJobs
 
     <Fact>
     Sub ExecSQLRunsAndReportsBadSql()
+        For Failures = 1 To 100 ' as many as the connection pool holds
+            Assert.False(Conn.ExecSQL("delete from missing"))
+        Next
         Assert.True(Conn.ExecSQL("delete from item where id = 2"))
         Assert.Equal(1, Conn.GetDS("select * from item", "item").Tables("item").Rows.Count)
         Assert.False(Conn.ExecSQL("delete from missing"))
@@ -60,6 +63,8 @@ Public Class SqlServerJobs
         Dim Values() As String = Nothing
         Assert.True(Conn.ExecSQLGetVal("Select name, price From item Where id = 1", Values))
         Assert.Equal({"pen", "1.5"}, Values)
+        Assert.True(Conn.ExecSQLGetVal("select 1, 2", Values))
+        Assert.Equal({"1", "2"}, Values)
         Assert.False(Conn.ExecSQLGetVal("select * from item", Values))
         Assert.Equal("不能使用[ * ]作为字段查询", Conn.ErrMsg)
     End Sub
@@ -99,6 +104,7 @@ Public Class SqlServerJobs
         Rows(0)("name") = "quill"
         Rows(1).Delete()
         Rows.Add(2, "pad", 4.25)
+        Assert.True(Conn.DGSave(DS, DA, "item"))
         Assert.True(Conn.DGSave(DS, DA, "item"))
         Dim Saved = Conn.GetDS("select id, name, price from item order by id", "item").Tables("item").Rows
         Assert.Equal({1L, "quill", 1.5}, Saved(0).ItemArray)
