@@ -88,19 +88,19 @@ Public Class clsConn
     Public Function ExcelLink() As OleDb.OleDbConnection
 
         ErrMsg = ""
-        Dim EcnStr As New OleDb.OleDbConnection()
+        Dim Ecn As New OleDb.OleDbConnection()
         If Dir(DBName) = "" Then
             ErrMsg = "文件[" & DBName & "]不存在。不能建立数据库连接。"
             Return Nothing
         End If
         Try
-            With EcnStr
+            With Ecn
                 .Close()
                 .ConnectionString = "provider=Microsoft.Jet.OLEDB.4.0;data source= " & _
                                     DBName & ";Extended Properties=Excel 8.0;"
                 .Open()
             End With
-            Return EcnStr
+            Return Ecn
         Catch ex As Exception
             ErrMsg = ex.Message
         End Try
