@@ -587,13 +587,13 @@ Public Class clsConn
         ErrMsg = ""
         Dim OleDBDa As New OleDb.OleDbDataAdapter()
         Dim OleDBDataSet As New DataSet()
-        Dim SqlDV As New DataView
+        Dim OleDBDV As New DataView
         Try
             ' CN belongs to the caller and is not closed here.
             OleDBDa = New OleDb.OleDbDataAdapter(SQLString, CN)
             OleDBDa.Fill(OleDBDataSet, TableName)
-            SqlDV = New DataView(OleDBDataSet.Tables(TableName)) '得到dataview
-            Return SqlDV
+            OleDBDV = New DataView(OleDBDataSet.Tables(TableName)) '得到dataview
+            Return OleDBDV
         Catch ex As Exception
             ErrMsg = ex.Message
             Return Nothing
